@@ -134,7 +134,7 @@ Public Class VISAComExample
                     TraceTime = Val(PointsVal) / 18182
                     TraceTime = Math.Round(TraceTime, 1)
                     MsgBox("Loading " & PointsVal & " points into memory takes about: " & TraceTime.ToString & " seconds.", vbOKOnly + vbInformation, "34951A Example Program")
-                    Form.ActiveForm.Refresh()
+                    Me.Refresh()
                     QueryTimeOut = (TraceTime + 1) * 1000 'In ms and 1 sec longer than expected. 
                     .IO.Timeout = QueryTimeOut
                 End If

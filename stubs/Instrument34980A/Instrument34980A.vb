@@ -41,6 +41,7 @@ Module Instrument
             channels(channel.ToString()) = New Dictionary(Of String, String)
         Next
         Dim listener As New TcpListener(IPAddress.Parse(address), 5025)
+        listener.Server.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, True)
         listener.Start()
         Console.WriteLine(model & " stand-in listening on " & address & ":5025")
         Do

@@ -65,7 +65,7 @@ Public Class FormDriver
     End Function
 End Class
 
-''' <summary>The instrument stand-in, run on a loopback address for one test; Received is what it printed.</summary>
+''' <summary>The instrument stand-in, run on a loopback address for one test.</summary>
 Public Class Instrument
     Implements IDisposable
     Private ReadOnly standIn As Process
@@ -77,14 +77,13 @@ Public Class Instrument
             .UseShellExecute = False, .RedirectStandardOutput = True})
         AddHandler standIn.OutputDataReceived, Sub(sender, e) If e.Data IsNot Nothing Then SyncLock lines : lines.Add(e.Data) : End SyncLock
         standIn.BeginOutputReadLine()
-        Dim waited As Stopwatch = Stopwatch.StartNew()
         While Received() = "" And Not standIn.HasExited
             Threading.Thread.Sleep(50)
         End While
         If standIn.HasExited Then Throw New InvalidOperationException("The instrument stand-in did not start on " & address)
     End Sub
 
-    Public Function Received() As String
+    Private Function Received() As String
         SyncLock lines
             Return String.Join(vbLf, lines)
         End SyncLock

@@ -83,6 +83,7 @@ Public Class VISAComExample
                 ' not just any module.
                 If InStr(ReturnedData, "34951A") = 0 Then
                     MsgBox("Incorrect module in slot " & SlotNum & "; select the correct slot.", 16, "34951A Example Program")
+                    .IO.Close()
                     connected = False
                     Exit Sub
                 End If
@@ -364,6 +365,7 @@ Public Class VISAComExample
                             lanaddr.Text = "TCPIP0::<IP>"
                             lanaddr.Refresh()
                         End If
+				DacMod.IO.Close()
 				connected = False
 				Return False
 			End If

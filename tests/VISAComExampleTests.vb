@@ -106,12 +106,12 @@ Public Class VISAComExampleTests
     End Sub
 
     <Fact>
-    Public Sub WrongModuleInTheChannelsSlot()
+    Public Sub WrongModuleInTheChannelsSlotThenTheRightOne()
         Using driver As New FormDriver()
-            Dim received As String = Execute(driver, "ChanNum=2001", "RunProg")
-            Assert.Contains("SYSTem:CTYPe? 2", received)
-            Assert.DoesNotContain("TRACe", received)
-            Assert.Equal({"Incorrect module in slot 2; select the correct slot."}, driver.Messages)
+            Dim received As String = Execute(driver, "ChanNum=2001", "RunProg", "ChanNum=1001", "RunProg")
+            Assert.Contains("SYSTem:CTYPe? 2" & vbLf & "*IDN?", received)
+            Assert.DoesNotContain("(@2001)", received)
+            Assert.Equal({"Incorrect module in slot 2; select the correct slot.", "Trace Downloaded and excuted!"}, driver.Messages)
         End Using
     End Sub
 

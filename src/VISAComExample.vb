@@ -251,22 +251,24 @@ Public Class VISAComExample
         'First find the max allowable frequency and then figure out what is being entered, it the entered frequency is
         'greater error out. 
 
-        WholeString = ((200000 / Val(PointsVal)).ToString) 'No more than 200,000 points can be 'transferred per second.
-        ' CType throws on non-numeric text, unlike Val. It also runs when Frequency is hidden for
-        ' EXTernal or STEP clocks.
-        CnvtToFreq = CType(Frequency.Text, Double)
-        If Val(CnvtToFreq) > Val(WholeString) Then 'What was entered by the user?
-            'Change value to something acceptible.
-            ClockFreqVal = Math.Round(Val(WholeString), 5) '5 decimal places.
-            WholeString = ClockFreqVal.ToString
-            SinglePoint = WholeString.Substring((Len(WholeString) - 1), 1) 'Last character is the one we will need to change.
-            If Val(SinglePoint > 5) Then
-                SinglePoint = (Val(SinglePoint) - 1).ToString
+        ' Only the internal clock uses the trace frequency; EXTernal and STEP leave it hidden.
+        If InternalClock.Checked = True Then
+            WholeString = ((200000 / Val(PointsVal)).ToString) 'No more than 200,000 points can be 'transferred per second.
+            ' CType throws on non-numeric text, unlike Val.
+            CnvtToFreq = CType(Frequency.Text, Double)
+            If Val(CnvtToFreq) > Val(WholeString) Then 'What was entered by the user?
+                'Change value to something acceptible.
+                ClockFreqVal = Math.Round(Val(WholeString), 5) '5 decimal places.
+                WholeString = ClockFreqVal.ToString
+                SinglePoint = WholeString.Substring((Len(WholeString) - 1), 1) 'Last character is the one we will need to change.
+                If Val(SinglePoint > 5) Then
+                    SinglePoint = (Val(SinglePoint) - 1).ToString
+                End If
+                WholeString = WholeString.Remove(Len(WholeString) - 1, 1) & SinglePoint
+                MsgBox("Incorrect frequency entered; use a value equal or below: " & WholeString & ".", 16, "34951A Example Program")
+                Frequency.Text = WholeString
+                Return False
             End If
-            WholeString = WholeString.Remove(Len(WholeString) - 1, 1) & SinglePoint
-            MsgBox("Incorrect frequency entered; use a value equal or below: " & WholeString & ".", 16, "34951A Example Program")
-            Frequency.Text = WholeString
-            Return False
         End If
 
 		NCycles = TraceCycles.Text

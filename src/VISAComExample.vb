@@ -82,7 +82,7 @@ Public Class VISAComExample
                 ' InStr returns 0 when the text is absent. The reply must name the module type,
                 ' not just any module.
                 If InStr(ReturnedData, "34951A") = 0 Then
-                    MsgBox("Incorrect module in slot " & SlotNum & "; select the correct slot.", 16, "34951A Example Program")
+                    MsgBox("Incorrect module in slot " & SlotNum & "; select the correct slot.", vbCritical, "34951A Example Program")
                     .IO.Close()
                     connected = False
                     Exit Sub
@@ -192,7 +192,7 @@ Public Class VISAComExample
 		If ExternalClock.Checked = True Then
 			ClockFreqVal = Val(ExtClkFreq.Text)
 			If ClockFreqVal < 1 Or ClockFreqVal > 10e6 Then
-				MsgBox("Incorrect external clock frequency value entered; use a value between 1Hz and 10MHz.", 16, "34951A Example Program")
+				MsgBox("Incorrect external clock frequency value entered; use a value between 1Hz and 10MHz.", vbCritical, "34951A Example Program")
 				Return False
 			End If
 			'Also check the divisor value.
@@ -200,7 +200,7 @@ Public Class VISAComExample
 			' The divisor must be at least the clock frequency / 200,000. For example, 10e6 /
 			' 200,000 = 50, which matches the default divisor.
 			If (ClockFreqVal / 200000) > Val(DivisorVal) Then
-				MsgBox("Incorrect divisor value entered; use a value greater and equal to: " & (ClockFreqVal / 200000).ToString & ".", 16, "34951A Example Program")
+				MsgBox("Incorrect divisor value entered; use a value greater and equal to: " & (ClockFreqVal / 200000).ToString & ".", vbCritical, "34951A Example Program")
 				Return False
 			End If
 			ClockSource = "EXTernal"
@@ -216,7 +216,7 @@ Public Class VISAComExample
                 ' Val reads only the leading number, so non-numeric text evaluates to 0 and passes
                 ' the +/-1 check.
                 If Val(SinglePoint) > 1 Or Val(SinglePoint) < -1 Then
-                    MsgBox("Trace Data includes an incorrect value (" & SinglePoint & "); enter the correct data values.", 16, "34951A Example Program")
+                    MsgBox("Trace Data includes an incorrect value (" & SinglePoint & "); enter the correct data values.", vbCritical, "34951A Example Program")
                     Return False
                 End If
                 WholeString = WholeString.Remove(0, CommaPos)
@@ -225,7 +225,7 @@ Public Class VISAComExample
 
             'If the last entry isn't acceptable (period at end of string and then a blank value), then error.
             If Val(WholeString) > 1 Or Val(WholeString) < -1 Then
-                MsgBox("Trace Data includes an incorrect value (" & WholeString & "); enter the correct data values.", 16, "34951A Example Program")
+                MsgBox("Trace Data includes an incorrect value (" & WholeString & "); enter the correct data values.", vbCritical, "34951A Example Program")
                 Return False
             End If
 
@@ -243,7 +243,7 @@ Public Class VISAComExample
         '''Now, check the points value from 8 to 512,000.
         TempVal = (Val(PointsVal))
         If TempVal < MaxPointCount Or TempVal > 512000 Then
-            MsgBox("Incorrect number of points selected; use a value between " & MaxPointCount.ToString & " and 512,000.", 16, "34951A Example Program")
+            MsgBox("Incorrect number of points selected; use a value between " & MaxPointCount.ToString & " and 512,000.", vbCritical, "34951A Example Program")
             Return False
         End If
 
@@ -265,7 +265,7 @@ Public Class VISAComExample
                     SinglePoint = (Val(SinglePoint) - 1).ToString
                 End If
                 WholeString = WholeString.Remove(Len(WholeString) - 1, 1) & SinglePoint
-                MsgBox("Incorrect frequency entered; use a value equal or below: " & WholeString & ".", 16, "34951A Example Program")
+                MsgBox("Incorrect frequency entered; use a value equal or below: " & WholeString & ".", vbCritical, "34951A Example Program")
                 Frequency.Text = WholeString
                 Return False
             End If
@@ -276,7 +276,7 @@ Public Class VISAComExample
 		' digit also passes and is sent unchanged.
 		If Val(NCycles) < 0 Or Val(NCycles) > 254 Then
 			If NCycles <> "INF" Then
-				MsgBox("Incorrect number of cycles entered; use a value between 1 and 254, or INF/0 (for continous).", 16, "34951A Example Program")
+				MsgBox("Incorrect number of cycles entered; use a value between 1 and 254, or INF/0 (for continous).", vbCritical, "34951A Example Program")
 				TraceCycles.Text = "INF"
 				Return False
 			End If
@@ -311,7 +311,7 @@ Public Class VISAComExample
 		' Only the offset's magnitude counts here: 5 V gain with offset -11 gives 16 and passes,
 		' while 11.5 fails. Offset.Text keeps its sign and is sent as entered.
 		If CType(WholeString, Double) + Val(Volt.Text) > 16 Then
-			MsgBox("Gain/Offset values are larger than 16V; make the appropriate adjustments.", 16, "34951A Example Program")
+			MsgBox("Gain/Offset values are larger than 16V; make the appropriate adjustments.", vbCritical, "34951A Example Program")
 			Return False
 		End If
 		Return True
@@ -352,7 +352,7 @@ Public Class VISAComExample
 			' This checks the mainframe identity. The module type is checked separately in
 			' RunProgram.
 			If InStr(ReturnedData, "34980A") = 0 Then
-				MsgBox("Incorrect instrument addressed; use the correct address.", 16, "34950A Example Program")
+				MsgBox("Incorrect instrument addressed; use the correct address.", vbCritical, "34950A Example Program")
                         ' On a wrong instrument, the address box for the selected I/O type is
                         ' reset to its designer default text.
                         If GPIBType.Checked = True Then

@@ -175,7 +175,7 @@ Public Class VISAComExample
 	Public Function Parameters() As Boolean
 		Dim TempVal As Long
 		Dim CommaPos As Integer
-		Dim MaxPointCount As Integer
+		Dim MinPointCount As Integer
 		Dim WholeString As String
         Dim SinglePoint As String
 		Dim ClockFreqVal As Double
@@ -234,16 +234,16 @@ Public Class VISAComExample
             PointsVal = TempVal.ToString
             ' A user trace needs at least 2 points, a standard waveform 8. The point count is
             ' commas + 1, so "1.0, 0, -1.0, 0" gives 4.
-            MaxPointCount = 2
+            MinPointCount = 2
         Else
             PointsVal = Points.Text
-            MaxPointCount = 8
+            MinPointCount = 8
         End If
 
         '''Now, check the points value from 8 to 512,000.
         TempVal = (Val(PointsVal))
-        If TempVal < MaxPointCount Or TempVal > 512000 Then
-            MsgBox("Incorrect number of points selected; use a value between " & MaxPointCount.ToString & " and 512,000.", vbCritical, "34951A Example Program")
+        If TempVal < MinPointCount Or TempVal > 512000 Then
+            MsgBox("Incorrect number of points selected; use a value between " & MinPointCount.ToString & " and 512,000.", vbCritical, "34951A Example Program")
             Return False
         End If
 

@@ -256,12 +256,12 @@ Public Class VISAComExample
             WholeString = ((200000 / Val(PointsVal)).ToString) 'No more than 200,000 points can be 'transferred per second.
             ' CType throws on non-numeric text, unlike Val.
             CnvtToFreq = CType(Frequency.Text, Double)
-            If Val(CnvtToFreq) > Val(WholeString) Then 'What was entered by the user?
+            If CnvtToFreq > Val(WholeString) Then 'What was entered by the user?
                 'Change value to something acceptible.
                 ClockFreqVal = Math.Round(Val(WholeString), 5) '5 decimal places.
                 WholeString = ClockFreqVal.ToString
                 SinglePoint = WholeString.Substring((Len(WholeString) - 1), 1) 'Last character is the one we will need to change.
-                If Val(SinglePoint > 5) Then
+                If Val(SinglePoint) > 5 Then
                     SinglePoint = (Val(SinglePoint) - 1).ToString
                 End If
                 WholeString = WholeString.Remove(Len(WholeString) - 1, 1) & SinglePoint
